@@ -34,6 +34,7 @@ Public Class frmRepView
         End Set
     End Property
 
+    Protected mr As ReportDocument
     Protected mProperties As New RKbaseDictionary
     Protected mConn As SqlConnection
     Protected mstrSelectionFormula As String
