@@ -255,7 +255,7 @@ Public Class frmRepView
                     End If
                 Else
 
-                    paramValue = mProperties("Parameter" & ParamDef)
+                    paramValue = mProperties("Parameter" & ParamName)
                 End If
             ElseIf fieldName <> vbNullString Then
 
@@ -265,7 +265,7 @@ Public Class frmRepView
                     For Each FilterEntry In arFilter
 
                         If FilterEntry.TableName & "." & FilterEntry.FieldName = fieldName Then
-                            paramValue = FilterEntry.FieldValues(0)
+                            paramValue = FilterEntry.FieldValues(1)
                             Exit For
                         End If
 

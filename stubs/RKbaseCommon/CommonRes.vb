@@ -43,9 +43,10 @@ Namespace CommonRes
     Public Module CommonFunctions
         Public ODBCConnStr As String
 
+        ''' <summary>The program's appSettings value, read afresh from its config file, else the default.</summary>
         Public Function ConfigStr(ByVal key As String, ByVal defaultValue As String) As String
-            Dim value As String = System.Configuration.ConfigurationManager.AppSettings(key)
-            Return If(value Is Nothing, defaultValue, value)
+            Dim setting = System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Configuration.ConfigurationUserLevel.None).AppSettings.Settings(key)
+            Return If(setting Is Nothing, defaultValue, setting.Value)
         End Function
 
         Public Function SettingStr(ByVal key As String, ByVal defaultValue As String) As String
