@@ -50,7 +50,8 @@ Namespace CommonRes
         End Function
 
         Public Function SettingStr(ByVal key As String, ByVal defaultValue As String) As String
-            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\LANMEVIO\DraroVo\Preferences")
+            ' The same name that SendMailSmtp opens, so that Mono's registry serves both from one key.
+            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\LANMEVIO\\DraroVo\\Preferences")
             If regKey Is Nothing Then Return defaultValue
             Using regKey
                 Return CStr(regKey.GetValue(key, defaultValue))
