@@ -32,7 +32,8 @@ Module Program
             End If
         Next
         If filters.Count > 0 Then form.ItemProperties("Filters") = filters
-        If ConfigStr("ConnectionString", "") <> "" Then form.Connection = New SqlConnection(ConfigStr("ConnectionString", ""))
+        Dim connectionString As String = ConfigStr("ConnectionString", "")
+        If connectionString <> "" Then form.Connection = New SqlConnection(connectionString)
         form.Execute()
         If form.Visible Then Application.Run(form)
     End Sub
