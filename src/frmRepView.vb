@@ -436,6 +436,7 @@ Public Class frmRepView
                     Dim printReportOptions As CrystalDecisions.ReportAppServer.Controllers.PrintReportOptions = New CrystalDecisions.ReportAppServer.Controllers.PrintReportOptions()
                     Dim printOptions As CrystalDecisions.ReportAppServer.ReportDefModel.PrintOptions = New CrystalDecisions.ReportAppServer.ReportDefModel.PrintOptions()
                     printReportOptions.PrinterName = mPrinterName
+                    printReportOptions.NumberOfCopies = miCopiesToPrinter
                     printOptions.PrinterName = mPrinterName
                     printOptions.DissociatePageSizeAndPrinterPaperSize = True
                     printOptions.PaperOrientation = CrystalDecisions.ReportAppServer.ReportDefModel.CrPaperOrientationEnum.crPaperOrientationLandscape
@@ -578,7 +579,7 @@ Public Class frmRepView
                 FilterEntry.Condition = Trim(FilterEntry.Condition)
                 Select Case FilterEntry.Condition
                     Case "Query_Def"
-                    Case "=", ">=", "<=", "List"
+                    Case "=", ">=", "<", "<=", ">", "List"
                         If Trim(FilterEntry.TableName) = "" Or Trim(FilterEntry.FieldName) = "" Or FilterEntry.FieldValues.Count = 0 Or FilterEntry.FieldType = "" Then
                             Return ""
                         End If
@@ -799,7 +800,7 @@ Public Class frmRepView
                 End Select
                 workStr = Mid(workStr, 2 + Len(Trim(Mid(workStr, 2, 2))))
             End If
-            lChrPos = InStr(2, workStr, "%", vbTextCompare)
+            lChrPos = InStr(workStr, "%", vbTextCompare)
         End While
         Res = Res & workStr
         Return Res
@@ -868,6 +869,9 @@ Public Class frmRepView
     Private Sub SendMailSmtp()
         Dim frmSndMail As frmSendMail
         Dim sAttachments As String
+        Dim regKey As Microsoft.Win32.RegistryKey = Nothing
+        Dim mail As MailMessage = Nothing
+        Dim client As SmtpClient = Nothing
         Try
             frmSndMail = New frmSendMail
             If GetStr(ItemProperties("DATA1")) <> vbNullString Then
@@ -906,13 +910,11 @@ Public Class frmRepView
             ' name.
             Dim arrAtt() As String = sAttachments.Split("|")
             If frmSndMail.ShowDialog = DialogResult.OK Then
-                Dim regKey As Microsoft.Win32.RegistryKey
                 ' OpenSubKey returns Nothing when the key is absent. The next line then throws,
                 ' the outer Catch shows the error, and nothing is sent.
                 regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\LANMEVIO\\DraroVo\\Preferences", True)
                 Dim defName As String = CStr(regKey.GetValue("DefaultName"))
                 'create the mail message
-                Dim mail As MailMessage
                 Dim toAddresses As String() 'Array that will hold the different email addresses from the To: textbox
                 Dim fromReg As String
                 fromReg = frmSndMail.txtTo.Text
@@ -954,7 +956,7 @@ Public Class frmRepView
                 End If
                 mail.Body = frmSndMail.rtxtBody.Text
                 mail.Subject = frmSndMail.txtSubject.Text
-                Dim client As SmtpClient = New SmtpClient(regKey.GetValue("SMTPServer"), CInt(regKey.GetValue("Port")))
+                client = New SmtpClient(regKey.GetValue("SMTPServer"), CInt(regKey.GetValue("Port")))
                 ' Registry values are compared as Boolean. A missing value counts as False, which
                 ' leaves SSL and authentication off.
                 If regKey.GetValue("SSL") = True Then
@@ -972,6 +974,16 @@ Public Class frmRepView
         Catch ex As Exception
             ShowErr(ex, "")
         Finally
+            ' Disposing the message releases the exported files that it attaches.
+            If mail IsNot Nothing Then
+                mail.Dispose()
+            End If
+            If client IsNot Nothing Then
+                client.Dispose()
+            End If
+            If regKey IsNot Nothing Then
+                regKey.Close()
+            End If
             Me.Cursor = Cursors.Default
         End Try
     End Sub

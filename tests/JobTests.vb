@@ -27,8 +27,8 @@ Public Class JobTests
     Public Sub PrintGoesToTheDefaultPrinterWithCopiesOrToTheNamedPrinterInLandscape()
         Dim output As String = Printed(Sub() NewForm("Name=Sales", "Destination=1", "Copies=3").Execute())
         Assert.Contains("Printer: default, copies 3, pages 1-1000", output)
-        output = Printed(Sub() NewForm("Name=Sales", "Destination=1", "DATA1=Office").Execute())
-        Assert.Contains("Printer: Office, crPaperOrientationLandscape", output)
+        output = Printed(Sub() NewForm("Name=Sales", "Destination=1", "DATA1=Office", "Copies=2").Execute())
+        Assert.Contains("Printer: Office, crPaperOrientationLandscape, copies 2", output)
         Assert.Contains("Report: " & Reports, output)
     End Sub
 

@@ -14,6 +14,7 @@ Public Class RuleTests
     <InlineData("=", "String", "O'Hara", "({Orders.Region} = 'O''Hara')")>
     <InlineData(">=", "Double", "10", "({Orders.Region} >= 10)")>
     <InlineData("<=", "DateTime", "2026-03-01", "({Orders.Region} <= date(2026,03,01))")>
+    <InlineData("<", "Double", "10", "({Orders.Region} < 10)")>
     <InlineData(" list ", "String", "a|b", "({Orders.Region} in ['a', 'b'])")>
     <InlineData("Range", "Int32", "10|20", "({Orders.Region} in (10 to 20))")>
     <InlineData("Range", "Int32", "10", "")>

@@ -62,9 +62,10 @@ End Namespace
 Namespace ReportAppServer.Controllers
     Public Class PrintReportOptions
         Public Property PrinterName As String
+        Public Property NumberOfCopies As Integer
     End Class
 
-    ''' <summary>Prints to standard output: the named printer and orientation, then the report's text.</summary>
+    ''' <summary>Prints to standard output: the named printer, orientation and copies, then the report's text.</summary>
     Public Class PrintOutputController
         Private ReadOnly mReport As CrystalReports.Engine.ReportDocument
         Private mOptions As New ReportDefModel.PrintOptions
@@ -78,7 +79,7 @@ Namespace ReportAppServer.Controllers
         End Sub
 
         Public Sub PrintReport(ByVal options As PrintReportOptions)
-            Console.WriteLine("Printer: " & options.PrinterName & ", " & mOptions.PaperOrientation.ToString())
+            Console.WriteLine("Printer: " & options.PrinterName & ", " & mOptions.PaperOrientation.ToString() & ", copies " & options.NumberOfCopies)
             Console.WriteLine(mReport.ToString())
         End Sub
     End Class
