@@ -912,7 +912,7 @@ Public Class frmRepView
             If frmSndMail.ShowDialog = DialogResult.OK Then
                 ' OpenSubKey returns Nothing when the key is absent. The next line then throws,
                 ' the outer Catch shows the error, and nothing is sent.
-                regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\LANMEVIO\\DraroVo\\Preferences", True)
+                regKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\LANMEVIO\DraroVo\Preferences", True)
                 Dim defName As String = CStr(regKey.GetValue("DefaultName"))
                 'create the mail message
                 Dim toAddresses As String() 'Array that will hold the different email addresses from the To: textbox

@@ -79,7 +79,7 @@ Friend Module Host
     End Sub
 
     Public Sub SetPreference(ByVal name As String, ByVal value As Object)
-        Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\\LANMEVIO\\DraroVo\\Preferences")
+        Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\LANMEVIO\DraroVo\Preferences")
             key.SetValue(name, value)
         End Using
     End Sub

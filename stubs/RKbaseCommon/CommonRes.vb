@@ -51,7 +51,7 @@ Namespace CommonRes
 
         Public Function SettingStr(ByVal key As String, ByVal defaultValue As String) As String
             ' The same name that SendMailSmtp opens, so that Mono's registry serves both from one key.
-            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\\LANMEVIO\\DraroVo\\Preferences")
+            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\LANMEVIO\DraroVo\Preferences")
             If regKey Is Nothing Then Return defaultValue
             Using regKey
                 Return CStr(regKey.GetValue(key, defaultValue))
