@@ -172,7 +172,7 @@ Public Class frmRepView
         miCopiesToPrinter = IIf(Val(mProperties("Copies")) = 0, 1, mProperties("Copies"))
         ' Must run before StartReport, which reads mstrSelectionFormula for both the report and
         ' the record-count check.
-        mstrSelectionFormula = BildSelectionFormula()
+        mstrSelectionFormula = BuildSelectionFormula()
         StartReport()
         Application.DoEvents()
         ' Runs after StartReport even when StartReport returned early after a load failure or an
@@ -227,7 +227,7 @@ Public Class frmRepView
         If strName = vbNullString Then
 
         Else
-            Dim ParamName As String
+            Dim ParamNumber As String
             Dim fieldName As String
             Dim FilterEntry As RKbaseCommon.CommonRes.DFQFilter
 
@@ -235,8 +235,8 @@ Public Class frmRepView
 
 
             fieldName = strName.Substring(2, strName.Length - 3)
-            ParamName = strName.Substring(2, 1)
-            If Char.IsDigit(ParamName, 0) Then
+            ParamNumber = strName.Substring(2, 1)
+            If Char.IsDigit(ParamNumber, 0) Then
                 Dim ParamDef As String
                 ParamDef = strName.Substring(3, 1)
                 If ParamDef <> "p" Then
@@ -247,7 +247,7 @@ Public Class frmRepView
 
                             If FilterEntry.Condition = "Query_Def" Then
 
-                                paramValue = FilterEntry.FieldValues("%" & ParamName & ParamDef)
+                                paramValue = FilterEntry.FieldValues("%" & ParamNumber & ParamDef)
                                 Exit For
                             End If
 
@@ -255,7 +255,7 @@ Public Class frmRepView
                     End If
                 Else
 
-                    paramValue = mProperties("Parameter" & ParamName)
+                    paramValue = mProperties("Parameter" & ParamNumber)
                 End If
             ElseIf fieldName <> vbNullString Then
 
@@ -353,10 +353,9 @@ Public Class frmRepView
         End If
 
         If mstrSelectionFormula <> "" Then
-            ' IsFormula is True only for an empty or whitespace-only formula. The report's own
-            ' selection is therefore replaced only when it has none. Otherwise the two are ANDed,
-            ' each in parentheses so that an "or" inside either keeps its grouping.
-            If IsFormula(Report.RecordSelectionFormula) Then
+            ' The report's own selection is replaced only when it is empty or whitespace. Otherwise
+            ' the two are ANDed, each in parentheses so that an "or" inside either keeps its grouping.
+            If IsEmptyFormula(Report.RecordSelectionFormula) Then
                 Report.RecordSelectionFormula = mstrSelectionFormula
             Else
                 Report.RecordSelectionFormula = "(" & Report.RecordSelectionFormula & ")" & " and " & "(" & mstrSelectionFormula & ")"
@@ -432,7 +431,7 @@ Public Class frmRepView
                 ' A named printer is driven through the Report Application Server controller and
                 ' always prints landscape, with page size decoupled from paper size.
                 If Not String.IsNullOrEmpty(mPrinterName) Then
-                    Dim instance2 As CrystalDecisions.ReportAppServer.Controllers.PrintOutputController = Report.ReportClientDocument.PrintOutputController
+                    Dim printOutputController As CrystalDecisions.ReportAppServer.Controllers.PrintOutputController = Report.ReportClientDocument.PrintOutputController
                     Dim printReportOptions As CrystalDecisions.ReportAppServer.Controllers.PrintReportOptions = New CrystalDecisions.ReportAppServer.Controllers.PrintReportOptions()
                     Dim printOptions As CrystalDecisions.ReportAppServer.ReportDefModel.PrintOptions = New CrystalDecisions.ReportAppServer.ReportDefModel.PrintOptions()
                     printReportOptions.PrinterName = mPrinterName
@@ -441,7 +440,7 @@ Public Class frmRepView
                     printOptions.DissociatePageSizeAndPrinterPaperSize = True
                     printOptions.PaperOrientation = CrystalDecisions.ReportAppServer.ReportDefModel.CrPaperOrientationEnum.crPaperOrientationLandscape
                     Report.ReportClientDocument.PrintOutputController.ModifyPrintOptions(printOptions)
-                    instance2.PrintReport(printReportOptions)
+                    printOutputController.PrintReport(printReportOptions)
                 Else
 
                     ' Prints pages 1 to 1000 to the default printer, uncollated; later pages are
@@ -526,7 +525,7 @@ Public Class frmRepView
     ''' True when s holds nothing but CR, LF, tab and spaces. For example, vbCrLf &amp; "  " gives
     ''' True and "{T.F} = 1" gives False.
     ''' </summary>
-    Private Function IsFormula(s As String) As Boolean
+    Private Function IsEmptyFormula(s As String) As Boolean
         s = Replace(s, vbCr, "")
         s = Replace(s, vbLf, "")
         s = Replace(s, vbTab, "")
@@ -549,7 +548,7 @@ Public Class frmRepView
     ''' DBNull inside a comparison, range or list makes the whole result "". In that case no filter
     ''' is applied at all, not a partial one.
     ''' </summary>
-    Private Function BildSelectionFormula() As String
+    Private Function BuildSelectionFormula() As String
         Dim arFilter As Collection
         Dim FilterEntry As RKbaseCommon.CommonRes.DFQFilter
         Dim iPos As Integer, iDim As Integer
@@ -831,9 +830,9 @@ Public Class frmRepView
         If Not String.IsNullOrEmpty(EMailSubject) Then
             strSubject = EMailSubject
         End If
-        Dim strBldy As String = GetStr(ItemProperties("DATA3"))
+        Dim strBody As String = GetStr(ItemProperties("DATA3"))
         If Not String.IsNullOrEmpty(EMailBody) Then
-            strBldy = EMailBody
+            strBody = EMailBody
         End If
         Dim att As String
         If Not String.IsNullOrEmpty(AttachementFileName) Then
@@ -841,12 +840,12 @@ Public Class frmRepView
         End If
         ' The whole report is always exported to PDF under StartupPath\temp first. Without
         ' AttachementFileName the file is named like "yyyyMMddHHmmss_Sales.RPT.pdf".
-        Dim strReportName = GetAttachmentFilePath(att, "pdf", 0)
+        Dim strAttachmentPath = GetAttachmentFilePath(att, "pdf", 0)
 
         Dim MAPI As New RKbaseCommon.MAPI
 
-        If Not String.IsNullOrWhiteSpace(strReportName) Then
-            MAPI.AddAttachment(strReportName)
+        If Not String.IsNullOrWhiteSpace(strAttachmentPath) Then
+            MAPI.AddAttachment(strAttachmentPath)
         End If
 
         If Not String.IsNullOrWhiteSpace(strTo) Then
@@ -858,7 +857,7 @@ Public Class frmRepView
             Next
         End If
 
-        MAPI.SendMailPopup(strSubject, strBldy)
+        MAPI.SendMailPopup(strSubject, strBody)
         RaiseEvent EmailSent(Me, EventArgs.Empty)
     End Sub
     ''' <summary>
@@ -916,18 +915,18 @@ Public Class frmRepView
                 Dim defName As String = CStr(regKey.GetValue("DefaultName"))
                 'create the mail message
                 Dim toAddresses As String() 'Array that will hold the different email addresses from the To: textbox
-                Dim fromReg As String
-                fromReg = frmSndMail.txtTo.Text
+                Dim strTo As String
+                strTo = frmSndMail.txtTo.Text
                 ' Both ";" and "," separate recipients. A trailing separator leaves an empty
                 ' entry, which MailAddress rejects, so nothing is sent.
-                If fromReg.Contains(";") Then
-                    fromReg = fromReg.Replace(";", ",")
+                If strTo.Contains(";") Then
+                    strTo = strTo.Replace(";", ",")
                 End If
 
-                If fromReg.Contains(",") Then
+                If strTo.Contains(",") Then
                     mail = New MailMessage
                     mail.From = New MailAddress(frmSndMail.txtFrom.Text, defName)
-                    toAddresses = fromReg.Split(",") 'Splitting up the To: textbox into the different email addresses
+                    toAddresses = strTo.Split(",") 'Splitting up the To: textbox into the different email addresses
                     Dim i As Integer
                     For i = 0 To toAddresses.Length - 1
                         mail.To.Add(New MailAddress(toAddresses(i).Trim))
@@ -935,7 +934,7 @@ Public Class frmRepView
                 Else
                     mail = New MailMessage
                     mail.From = New MailAddress(frmSndMail.txtFrom.Text, defName)
-                    mail.To.Add(New MailAddress(fromReg.Trim))
+                    mail.To.Add(New MailAddress(strTo.Trim))
                 End If
                 Dim intI As Integer = 0
                 For Each sAttch As String In arrAtt
@@ -999,7 +998,7 @@ Public Class frmRepView
         strDate = DateTime.Now().ToString("yyyyMMddHHmmss") & "_"
 
         Dim diskOpts As CrystalDecisions.Shared.DiskFileDestinationOptions = New CrystalDecisions.Shared.DiskFileDestinationOptions()
-        Dim xlsFormatOption As CrystalDecisions.Shared.PdfRtfWordFormatOptions = New CrystalDecisions.Shared.PdfRtfWordFormatOptions
+        Dim exportFormatOptions As CrystalDecisions.Shared.PdfRtfWordFormatOptions = New CrystalDecisions.Shared.PdfRtfWordFormatOptions
         If String.IsNullOrEmpty(strExpName) Then
             If type <> "rpt" Then
                 strExpName = InvalidateReportName(Trim(mProperties("Name"))) & "." & type
@@ -1017,9 +1016,9 @@ Public Class frmRepView
             File.Delete(sFilePlusPath)
         End If
         If index > 0 Then
-            xlsFormatOption.FirstPageNumber = index
-            xlsFormatOption.LastPageNumber = index
-            xlsFormatOption.UsePageRange = True
+            exportFormatOptions.FirstPageNumber = index
+            exportFormatOptions.LastPageNumber = index
+            exportFormatOptions.UsePageRange = True
         End If
         diskOpts.DiskFileName = sFilePlusPath
         With Report.ExportOptions
@@ -1041,7 +1040,7 @@ Public Class frmRepView
                     .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
             End Select
             .DestinationOptions = diskOpts
-            .FormatOptions = xlsFormatOption
+            .FormatOptions = exportFormatOptions
         End With
         Report.Export()
         Return New System.Net.Mail.Attachment(sFilePlusPath)
@@ -1056,7 +1055,7 @@ Public Class frmRepView
         strDate = DateTime.Now().ToString("yyyyMMddHHmmss") & "_"
 
         Dim diskOpts As CrystalDecisions.Shared.DiskFileDestinationOptions = New CrystalDecisions.Shared.DiskFileDestinationOptions()
-        Dim xlsFormatOption As CrystalDecisions.Shared.PdfRtfWordFormatOptions = New CrystalDecisions.Shared.PdfRtfWordFormatOptions
+        Dim exportFormatOptions As CrystalDecisions.Shared.PdfRtfWordFormatOptions = New CrystalDecisions.Shared.PdfRtfWordFormatOptions
         If String.IsNullOrEmpty(fileName) Then
             If type <> "rpt" Then
                 fileName = InvalidateReportName(Trim(mProperties("Name"))) & "." & type
@@ -1074,9 +1073,9 @@ Public Class frmRepView
             File.Delete(sFilePlusPath)
         End If
         If index > 0 Then
-            xlsFormatOption.FirstPageNumber = index
-            xlsFormatOption.LastPageNumber = index
-            xlsFormatOption.UsePageRange = True
+            exportFormatOptions.FirstPageNumber = index
+            exportFormatOptions.LastPageNumber = index
+            exportFormatOptions.UsePageRange = True
         End If
         diskOpts.DiskFileName = sFilePlusPath
         With Report.ExportOptions
@@ -1098,7 +1097,7 @@ Public Class frmRepView
                     .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat
             End Select
             .DestinationOptions = diskOpts
-            .FormatOptions = xlsFormatOption
+            .FormatOptions = exportFormatOptions
         End With
         Report.Export()
         Return sFilePlusPath
