@@ -193,8 +193,8 @@ Public Class frmRepView
                 Dim iIndex As Integer
                 For Each paramMatch As Match In matches
                     iIndex += 1
-                    loCMD.Parameters.Add("@PARAM" & CStr(iIndex), GetForParam(GetParamValue(paramMatch.Value)))
-                    lcSQL = lcSQL.Replace(paramMatch.Value, "@PARAM" & CStr(iIndex))
+                    loCMD.Parameters.Add("@PARAM" & iIndex, GetForParam(GetParamValue(paramMatch.Value)))
+                    lcSQL = lcSQL.Replace(paramMatch.Value, "@PARAM" & iIndex)
                 Next
                 Try
                     loCMD.CommandText = lcSQL
@@ -488,16 +488,12 @@ Public Class frmRepView
         Dim oldFont As System.Drawing.Font
         oldFont = DirectCast(Report.ReportDefinition.ReportObjects.Item(name), FieldObject).Font
         Dim newFont As System.Drawing.Font = oldFont
-        Dim changed As Boolean
         If (style.ToLower.Contains("bold") AndAlso style.ToLower.Contains("italic")) Then
             newFont = New System.Drawing.Font(oldFont, FontStyle.Bold Or FontStyle.Italic)
-            changed = True
         ElseIf (style.ToLower.Contains("bold")) Then
             newFont = New System.Drawing.Font(oldFont, FontStyle.Bold)
-            changed = True
         ElseIf (style.ToLower.Contains("italic")) Then
             newFont = New System.Drawing.Font(oldFont, FontStyle.Italic)
-            changed = True
         End If
 
         DirectCast(Report.ReportDefinition.ReportObjects.Item(name), FieldObject).ApplyFont(newFont)
@@ -757,7 +753,6 @@ Public Class frmRepView
     Public Function BuildStatement(ByVal ReportTemplate As String, ByVal Parameters As Collection) As String
         Dim Res As String
         Dim lChrPos As Long
-        Dim lChrEndPos As Integer
         Dim workStr As String
         Dim sDelim As String
         Dim iStart As Integer
@@ -947,8 +942,7 @@ Public Class frmRepView
                     arrAtt = GetStr(mProperties("Attachments")).Split(",")
                     For iPos As Integer = 0 To arrAtt.Length - 1
                         If arrAtt(iPos) <> vbNullString Then
-                            Dim att As Attachment = New Attachment(arrAtt(iPos))
-                            mail.Attachments.Add(att)
+                            mail.Attachments.Add(New Attachment(arrAtt(iPos)))
                         End If
                     Next
 
