@@ -6,7 +6,7 @@ Imports ReportViewer
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>Does the host program's part for the tests, and answers the windows a job opens.</summary>
+''' <summary>Does the host program's part for the tests, and answers the windows a test opens.</summary>
 Friend Module Host
     Public ReadOnly Reports As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "reports")
     Public ReadOnly Temp As String = Directory.CreateDirectory(Path.Combine(Application.StartupPath, "temp")).FullName

@@ -1,8 +1,8 @@
 Imports RKbaseCommon.CommonRes
 Imports ReportViewer
 
-''' <summary>One test for each job of the report window, run as the host runs it.</summary>
-Public Class JobTests
+''' <summary>One test for each thing the report window does, run as the host runs it.</summary>
+Public Class ReportWindowTests
     <Fact>
     Public Sub ViewShowsTheReportWithFormulasParametersSelectionAndConnection()
         CurrentUser.UserFullName = "Ann Lee"

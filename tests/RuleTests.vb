@@ -1,7 +1,7 @@
 Imports RKbaseCommon.CommonRes
 Imports ReportViewer
 
-''' <summary>The rules that the jobs rest on: the selection, the report's path, formulas, copies, tokens and messages.</summary>
+''' <summary>The rules that the report window rests on: the selection, the report's path, formulas, copies, tokens and messages.</summary>
 Public Class RuleTests
     Private Shared Function Selection(ParamArray items() As Object) As String
         Using form As frmRepView = NewForm(items)
